@@ -673,6 +673,24 @@ Public Class SettingsForm
             moMainForm.BackColor = settings.BackgroundColour
         End If
     End Sub
+
+    ''' <summary>
+    ''' OK keeps the settings in the INI file. Any other close (Cancel, Escape, the close box) puts
+    ''' back the copy taken when the dialog opened, and a running saver shows it again.
+    ''' </summary>
+    Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
+        MyBase.OnFormClosed(e)
+        If DialogResult = DialogResult.OK Then
+            settings.Save()
+        Else
+            settings.CopyFrom(original)
+            gbBallColourChanged = True
+            applyChanges.Invoke()
+            If moMainForm IsNot Nothing Then
+                moMainForm.BackColor = settings.BackgroundColour
+            End If
+        End If
+    End Sub
 End Class
 
 Module NativeMethods
