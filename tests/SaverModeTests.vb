@@ -62,25 +62,32 @@ Public Class SaverModeTests
         Assert.True(saver.IsDisposed)
     End Sub
 
+    ' The host of a preview is another X client: these let the test be one, on its own connection.
+    Private Declare Function XOpenDisplay Lib "libX11.so.6" (name As IntPtr) As IntPtr
+    Private Declare Function XDefaultRootWindow Lib "libX11.so.6" (display As IntPtr) As IntPtr
+    Private Declare Function XCreateSimpleWindow Lib "libX11.so.6" (display As IntPtr, parent As IntPtr,
+        x As Integer, y As Integer, width As UInteger, height As UInteger, border As UInteger,
+        borderColour As ULong, background As ULong) As IntPtr
+    Private Declare Function XMapWindow Lib "libX11.so.6" (display As IntPtr, window As IntPtr) As Integer
+    Private Declare Function XSync Lib "libX11.so.6" (display As IntPtr, discard As Boolean) As Integer
+    Private Declare Function XCloseDisplay Lib "libX11.so.6" (display As IntPtr) As Integer
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
     Public Sub PreviewFillsTheHostWindowUntilItGoes(colon As Boolean)
-        Using host As New Form() With {.StartPosition = FormStartPosition.Manual,
-                                       .Location = New Point(50, 50),
-                                       .ClientSize = New Size(400, 300)}
-            Dim pane As New Panel() With {.Location = New Point(20, 30), .Size = New Size(320, 240)}
-            host.Controls.Add(pane)
-            host.Show()
-            Dim handle As String = pane.Handle.ToString()
-            RunMain(If(colon, {"/p:" & handle}, {"/p", handle}),
-                    Sub()
-                        Dim preview As Form1 = OpenForm(Of Form1)()
-                        Assert.Equal(pane.ClientSize, preview.ClientSize)
-                        Assert.Equal(pane.PointToScreen(Point.Empty), preview.PointToScreen(Point.Empty))
-                        pane.Dispose()
-                    End Sub)
-        End Using
+        Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
+        Dim host As IntPtr = XCreateSimpleWindow(display, XDefaultRootWindow(display), 70, 80, 320, 240, 0, 0, 0)
+        XMapWindow(display, host)
+        XSync(display, False)
+        RunMain(If(colon, {"/p:" & host.ToString()}, {"/p", host.ToString()}),
+                Sub()
+                    Dim preview As Form1 = OpenForm(Of Form1)()
+                    Assert.Equal(New Size(320, 240), preview.ClientSize)
+                    Assert.Equal(New Point(70, 80), preview.PointToScreen(Point.Empty))
+                    ' Closing the connection destroys the host's window, as when its program ends.
+                    XCloseDisplay(display)
+                End Sub)
     End Sub
 
     <Fact>
