@@ -51,7 +51,6 @@ Module Saver
         For Each left As Form In Application.OpenForms.Cast(Of Form)().ToList()
             left.Dispose()
         Next
-        Application.DoEvents()
         If failure IsNot Nothing Then
             Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(failure).Throw()
         End If
