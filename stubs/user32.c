@@ -58,6 +58,13 @@ static int Attributes(Window window, XWindowAttributes *attributes)
     return Settle() && status;
 }
 
+/* True while the window exists. */
+int IsWindow(Window window)
+{
+    XWindowAttributes attributes;
+    return Attributes(window, &attributes);
+}
+
 /* X11 has no process DPI mode to set. */
 int SetProcessDPIAware(void)
 {
@@ -74,13 +81,12 @@ static Atom LongName(int index)
 /* The value last set for the window at this index, kept as a property of the X window; 0 if none. */
 int GetWindowLong(Window window, int index)
 {
-    XWindowAttributes attributes;
     Atom type;
     int format, value = 0;
     unsigned long count, after;
     unsigned char *data = NULL;
 
-    if (!Attributes(window, &attributes))
+    if (!IsWindow(window))
         return 0;
     if (XGetWindowProperty(display, window, LongName(index), 0, 1, False, XA_INTEGER, &type, &format,
                            &count, &after, &data) == Success && data) {
@@ -110,11 +116,10 @@ int SetWindowLong(Window window, int index, int value)
  * 0,0 and returns the parent that it had. */
 Window SetParent(Window child, Window newParent)
 {
-    XWindowAttributes attributes;
     Window root, parent, *children;
     unsigned int count;
 
-    if (!Attributes(child, &attributes) || !XQueryTree(display, child, &root, &parent, &children, &count))
+    if (!IsWindow(child) || !XQueryTree(display, child, &root, &parent, &children, &count))
         return 0;
     if (children)
         XFree(children);
@@ -142,11 +147,4 @@ int GetClientRect(Window window, RECT *rect)
     rect->right = attributes.width;
     rect->bottom = attributes.height;
     return 1;
-}
-
-/* True while the window exists. */
-int IsWindow(Window window)
-{
-    XWindowAttributes attributes;
-    return Attributes(window, &attributes);
 }
