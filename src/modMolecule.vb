@@ -602,6 +602,7 @@ Public Class SettingsForm
                 applyChanges.Invoke()
             End If
         End With
+        loDlg.Dispose()
 
     End Sub
 
@@ -618,6 +619,7 @@ Public Class SettingsForm
                 settings.StatusBarColour = .Color
             End If
         End With
+        loDlg.Dispose()
     End Sub
 
     Private Sub AddRow(
