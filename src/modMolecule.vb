@@ -491,7 +491,7 @@ Public Class SettingsForm
     setter As Action(Of Single),
     Optional format As String = "0")
 
-        Dim eol_Slider = New TrackBar() With {
+        Dim slider = New TrackBar() With {
 .Minimum = CInt(min * scale),
 .Maximum = CInt(max * scale),
 .TickStyle = TickStyle.None,
@@ -501,18 +501,18 @@ Public Class SettingsForm
 .Cursor = Cursors.Hand
 }
 
-        Dim eol_valueLabel As New Label() With {.AutoSize = True,
-                                                .Anchor = AnchorStyles.Left,
-                                                .Padding = New Padding(0, 0, 10, 0)
-                                                }
+        Dim valueLabel As New Label() With {.AutoSize = True,
+                                            .Anchor = AnchorStyles.Left,
+                                            .Padding = New Padding(0, 0, 10, 0)
+                                            }
 
         Dim refresh As Action = Sub()
                                     ' TrackBar.Value throws ArgumentOutOfRangeException outside
                                     ' Minimum..Maximum, and a value loaded from the file is never
                                     ' range-checked, so the position is clamped. The label still
                                     ' shows the unclamped stored value.
-                                    eol_Slider.Value = Math.Max(eol_Slider.Minimum, Math.Min(eol_Slider.Maximum, CInt(getter() * scale)))
-                                    eol_valueLabel.Text = getter().ToString(format)
+                                    slider.Value = Math.Max(slider.Minimum, Math.Min(slider.Maximum, CInt(getter() * scale)))
+                                    valueLabel.Text = getter().ToString(format)
                                 End Sub
 
         ' This first refresh runs before the ValueChanged handler is attached, so it neither
@@ -521,17 +521,17 @@ Public Class SettingsForm
         refresh()
         refreshers.Add(refresh)
 
-        AddHandler eol_Slider.ValueChanged,
+        AddHandler slider.ValueChanged,
         Sub(s, e)
             ' The TrackBar holds integers, so scale sets the step. For example, Orbit Speed 0..3
             ' at scale 100 is 0..300, and position 60 gives 0.6.
-            Dim v = eol_Slider.Value / CSng(scale)
+            Dim v = slider.Value / CSng(scale)
             setter(v)
-            eol_valueLabel.Text = v.ToString(format)
+            valueLabel.Text = v.ToString(format)
             applyChanges()
         End Sub
 
-        AddRow(caption, eol_Slider, eol_valueLabel)
+        AddRow(caption, slider, valueLabel)
     End Sub
 
     Private Sub AddColourPicker(
@@ -539,17 +539,17 @@ Public Class SettingsForm
     getter As Func(Of Color),
     setter As Action(Of Color))
 
-        Dim eol_swatch = New Label() With {.Width = 80,
-                                           .Height = 26,
-                                           .BorderStyle = BorderStyle.FixedSingle,
-                                           .Cursor = Cursors.Hand
-                                           }
+        Dim swatch = New Label() With {.Width = 80,
+                                       .Height = 26,
+                                       .BorderStyle = BorderStyle.FixedSingle,
+                                       .Cursor = Cursors.Hand
+                                       }
 
-        Dim refresh As Action = Sub() eol_swatch.BackColor = getter()
+        Dim refresh As Action = Sub() swatch.BackColor = getter()
         refresh()
         refreshers.Add(refresh)
 
-        AddHandler eol_swatch.Click,
+        AddHandler swatch.Click,
         Sub(s, e)
             Using dlg As New ColorDialog() With {.Color = getter(),
                     .FullOpen = True
@@ -569,7 +569,7 @@ Public Class SettingsForm
             End Using
         End Sub
 
-        AddRow(caption, eol_swatch, Nothing)
+        AddRow(caption, swatch, Nothing)
     End Sub
 
 
