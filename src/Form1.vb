@@ -490,16 +490,16 @@ Public Partial Class Form1
         Dim ht As Single = ClientSize.Height / 2.0F / Focal * ScreenMargin
         ' These are the lengths of the normals (1, 0, −w) and (0, 1, −ht). Dividing by them makes
         ' each wall normal unit length, so Wall's depth is in world units.
-        Dim nLx As Single = CSng(Math.Sqrt(1.0F + w * w))
-        Dim nRx As Single = CSng(Math.Sqrt(1.0F + ht * ht))
+        Dim xWallNormalLength As Single = CSng(Math.Sqrt(1.0F + w * w))
+        Dim yWallNormalLength As Single = CSng(Math.Sqrt(1.0F + ht * ht))
 
         For Each ball As Ball In balls
             ' Reflecting walls about the viewer: the edges of the view (right,
             ' left, bottom, top), then the near and far planes.
-            Wall(ball, r, 1.0F / nLx, 0.0F, -w / nLx, 0.0F)
-            Wall(ball, r, -1.0F / nLx, 0.0F, -w / nLx, 0.0F)
-            Wall(ball, r, 0.0F, 1.0F / nRx, -ht / nRx, 0.0F)
-            Wall(ball, r, 0.0F, -1.0F / nRx, -ht / nRx, 0.0F)
+            Wall(ball, r, 1.0F / xWallNormalLength, 0.0F, -w / xWallNormalLength, 0.0F)
+            Wall(ball, r, -1.0F / xWallNormalLength, 0.0F, -w / xWallNormalLength, 0.0F)
+            Wall(ball, r, 0.0F, 1.0F / yWallNormalLength, -ht / yWallNormalLength, 0.0F)
+            Wall(ball, r, 0.0F, -1.0F / yWallNormalLength, -ht / yWallNormalLength, 0.0F)
             ' The near and far planes, z = 800 and z = 2200, are CentreDepth ∓ DepthRange. OnPaint
             ' fades over the same range, so change them together.
             Wall(ball, r, 0.0F, 0.0F, -1.0F, 800.0F)
