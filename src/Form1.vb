@@ -100,11 +100,9 @@ Public Partial Class Form1
         If mode = SaverMode.Preview Then
             ' In preview mode we display within the panel handed to us by
             ' the settings dialogue: the window becomes a child, not a popup.
-            Dim style As Integer = NativeMethods.GetWindowLong(Handle, -16)
-            ' -16 is GWL_STYLE. The Or sets WS_CHILD (&H40000000), and the And with
-            ' Integer.MaxValue clears the top bit, WS_POPUP.
-            NativeMethods.SetWindowLong(Handle, -16,
-                                        (style Or &H40000000) And Integer.MaxValue)
+            Dim style As Integer = NativeMethods.GetWindowLong(Handle, NativeMethods.GWL_STYLE)
+            NativeMethods.SetWindowLong(Handle, NativeMethods.GWL_STYLE,
+                                        (style Or NativeMethods.WS_CHILD) And Not NativeMethods.WS_POPUP)
             NativeMethods.SetParent(Handle, previewParent)
 
             Dim rc As New NativeMethods.RECT()
