@@ -338,7 +338,7 @@ Public Class SettingsForm
         Me.Padding = New Padding(0, 10, 0, 0)
 
         AddSlider("Number of Atoms", 5, 150, 1,
-                  Function() CType(settings.AtomCount, Single),
+                  Function() settings.AtomCount,
                   Sub(v) settings.AtomCount = v)
 
         AddSlider("Atom Size", 15, 100, 1,
@@ -666,9 +666,8 @@ Public Class SettingsForm
 
     Private Sub subApplyExtraChanges()
 
-        ' The integer is converted to Boolean (1 becomes True). A change here fires CheckedChanged
-        ' and another applyChanges.
-        DirectCast(rows.Controls(msChkBoxMultipleColoursName), CheckBox).Checked = If(settings.AtomsMultipleColours >= 1, 1, 0)
+        ' A change here fires CheckedChanged and another applyChanges.
+        DirectCast(rows.Controls(msChkBoxMultipleColoursName), CheckBox).Checked = (settings.AtomsMultipleColours >= 1)
         DirectCast(Me.Controls(msLabelSwatchName), Label).BackColor = settings.AtomsSingleColour
         Me.Controls(msStatusBarName).BackColor = settings.StatusBarColour
         If moMainForm IsNot Nothing Then
