@@ -384,14 +384,14 @@ Public Partial Class Form1
         ' spring constant (64 = 64), so the spring is critically damped and the offset does not
         ' overshoot. The offset decays as e^(-4t)(1 + 4t), which is about 0.0005 of its start
         ' after ReturnSeconds (2.5 s).
-        Dim omega As Single = ReturnStiffness * 4.0F
-        Dim gamma As Single = ReturnStiffness * 2.0F
+        Dim springConstant As Single = ReturnStiffness * 4.0F
+        Dim damping As Single = ReturnStiffness * 2.0F
         For Each ball As Ball In balls
             ' The velocity is updated first and the new value then moves the position
             ' (semi-implicit Euler).
-            ball.DVX += (-omega * ball.DX - gamma * ball.DVX) * h
-            ball.DVY += (-omega * ball.DY - gamma * ball.DVY) * h
-            ball.DVZ += (-omega * ball.DZ - gamma * ball.DVZ) * h
+            ball.DVX += (-springConstant * ball.DX - damping * ball.DVX) * h
+            ball.DVY += (-springConstant * ball.DY - damping * ball.DVY) * h
+            ball.DVZ += (-springConstant * ball.DZ - damping * ball.DVZ) * h
             ball.DX += ball.DVX * h
             ball.DY += ball.DVY * h
             ball.DZ += ball.DVZ * h
